@@ -459,13 +459,13 @@ Public Class ConvVCF2
     End Sub
 
     ''' <summary>
-    ''' Returns ";Street;City;State;;PostalCode;Country", which puts the fields at indexes 1, 2,
-    ''' 3, 5 and 6 that SetAddress reads. If all home parts are empty, it returns "".
+    ''' Returns ";;Street;City;State;PostalCode;Country", the fields at indexes 2 to 6 that
+    ''' SetAddress reads. If all home parts are empty, it returns "".
     ''' </summary>
     Private Function GetAddress(ByRef con As Contact) As String
         GetAddress = ""
         If String.IsNullOrEmpty(con.HomeAddressStreet & con.HomeAddressCity & con.HomeAddressState & con.HomeAddressPostalCode & con.HomeAddressCountry) = False Then
-            GetAddress = ";" & con.HomeAddressStreet & ";" & con.HomeAddressCity & ";" & con.HomeAddressState & ";;" & con.HomeAddressPostalCode & ";" & con.HomeAddressCountry
+            GetAddress = ";;" & con.HomeAddressStreet & ";" & con.HomeAddressCity & ";" & con.HomeAddressState & ";" & con.HomeAddressPostalCode & ";" & con.HomeAddressCountry
         End If
     End Function
 
@@ -474,9 +474,9 @@ Public Class ConvVCF2
         ' case every home field is set to "".
         Dim sp = Split(addstr & ";;;;;;", ";")
         'enum {Business,Home,Other}
-        con.HomeAddressStreet = sp(1)
-        con.HomeAddressCity = sp(2)
-        con.HomeAddressState = sp(3)
+        con.HomeAddressStreet = sp(2)
+        con.HomeAddressCity = sp(3)
+        con.HomeAddressState = sp(4)
         con.HomeAddressPostalCode = sp(5)
         con.HomeAddressCountry = sp(6)
     End Sub
