@@ -1,4 +1,4 @@
-' Tests share one WinForms thread's worth of state and the contact store: run them one at a time.
+' The tests make forms and share the contact store: run them one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module Samples
