@@ -33,9 +33,9 @@ END:VCARD
         Return text.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
     End Function
 
-    Public Function WriteFile(text As String, Optional encodingName As String = "Shift_JIS") As String
+    Public Function WriteFile(text As String) As String
         Dim path = System.IO.Path.GetTempFileName()
-        File.WriteAllText(path, text, Encoding.GetEncoding(encodingName))
+        File.WriteAllText(path, text, Encoding.GetEncoding("Shift_JIS"))
         Return path
     End Function
 End Module

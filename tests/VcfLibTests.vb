@@ -51,17 +51,20 @@ END:VCARD
         Assert.EndsWith("=", lines(noteStart + 2))
         Assert.StartsWith("ORG", lines(noteStart + 4))
 
-        Dim again = Parse(CStr(card.FormatText("UTF8"))).Items(0)
+        Dim utf8Text = CStr(card.FormatText("UTF8"))
+        Dim again = Parse(utf8Text).Items(0)
         Assert.Equal(card.NOTE, again.NOTE)
         Assert.Equal(card.TITLE, again.TITLE)
-        Assert.Contains("N;CHARSET=UTF8:山田;太郎;;;", CStr(card.FormatText("UTF8")))
+        Assert.Contains("N;CHARSET=UTF8:山田;太郎;;;", utf8Text)
     End Sub
 
     <Fact>
     Public Sub ReadFileUsesTheFilesCharset()
         Dim vCs As New vCards
         Dim text = "BEGIN:VCARD" & vbCrLf & "FN;CHARSET=UTF-8:山田" & vbCrLf & "END:VCARD"
-        Assert.Equal(text, vCs.ReadFile(WriteFile(text, "UTF-8")))
+        Dim utf8Path = Path.GetTempFileName()
+        File.WriteAllText(utf8Path, text) ' UTF-8 with no byte-order mark, so only CHARSET names it
+        Assert.Equal(text, vCs.ReadFile(utf8Path))
         Assert.Equal("", vCs.ReadFile(Path.Combine(Path.GetTempPath(), "missing-card.vcf")))
     End Sub
 End Class
