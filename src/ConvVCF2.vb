@@ -95,8 +95,9 @@ Public Class ConvVCF2
 
                 '名前（フリガナ）
                 If String.IsNullOrEmpty(item.SORT_STRING) = False Then
-                    ' SORT_STRING wins over SOUND. The trailing space keeps sp(1) valid for a
-                    ' single word. Words after the second are dropped.
+                    ' SORT_STRING wins over SOUND, and SOUND over the X-PHONETIC readings. The
+                    ' trailing space keeps sp(1) valid for a single word. Words after the second
+                    ' are dropped.
                     sp = Split(item.SORT_STRING & " ", " ")
                     con.YomiLastName = item.RetValue(sp(0))
                     con.YomiFirstName = item.RetValue(sp(1))
@@ -104,6 +105,9 @@ Public Class ConvVCF2
                     sp = Split(item.SOUND & " ", " ")
                     con.YomiLastName = item.RetValue(sp(0))
                     con.YomiFirstName = item.RetValue(sp(1))
+                ElseIf String.IsNullOrEmpty(item.X_PHONETIC_LAST_NAME & item.X_PHONETIC_FIRST_NAME) = False Then
+                    con.YomiLastName = item.ConvValue(item.X_PHONETIC_LAST_NAME)
+                    con.YomiFirstName = item.ConvValue(item.X_PHONETIC_FIRST_NAME)
                 End If
 
                 '誕生日
@@ -437,8 +441,8 @@ Public Class ConvVCF2
                 End If
 
                 ' For a UTC offset of nine hours this gives, for example, "+0900" after the
-                ' time. Only whole hours of the offset are written.
-                it.REV = Now.ToString("yyyy-MM-dd") & "T" & Now.ToString("HH:mm:ss") & "+" & TimeZone.CurrentTimeZone.GetUtcOffset(Date.Now).Hours.ToString("00") & "00"
+                ' time, and "-0500" west of UTC. Only whole hours of the offset are written.
+                it.REV = Now.ToString("yyyy-MM-dd") & "T" & Now.ToString("HH:mm:ss") & TimeZone.CurrentTimeZone.GetUtcOffset(Date.Now).Hours.ToString("+00;-00") & "00"
 
 
                 If IsNothing(item.WebPage) = False Then
@@ -518,10 +522,10 @@ Public Class ConvVCF2
 
                 '2013.08.20追加
                 'SORT_STRING=などを分析、X_PHONETIC_LAST_NAME、X_PHONETIC_FIRST_NAMEに編集
-                Dim yLName As String = ""
-                Dim yFName As String = ""
-                ' SORT_STRING wins over SOUND. Its two words become the last and first
-                ' reading.
+                Dim yLName As String = item.X_PHONETIC_LAST_NAME
+                Dim yFName As String = item.X_PHONETIC_FIRST_NAME
+                ' SORT_STRING wins over SOUND, and either over readings already in X-PHONETIC
+                ' lines. Its two words become the last and first reading.
                 If String.IsNullOrEmpty(item.SORT_STRING) = False Then
                     sp = Split(item.SORT_STRING & " ", " ")
                     yLName = item.RetValue(sp(0))

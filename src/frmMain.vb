@@ -174,9 +174,18 @@ Public Class frmMain
         Dim hkey As Microsoft.Win32.RegistryKey = _
         Microsoft.Win32.Registry.ClassesRoot.OpenSubKey( _
         "http\Shell\Open\Command")
-        Dim browserPath As String = CType(hkey.GetValue("Default"), String)
+        Dim browserPath As String = CType(hkey.GetValue(""), String)
+        hkey.Close()
+        ' The default value is a command line such as "C:\Program Files\Browser\browser.exe" "%1":
+        ' the program, quoted when its path has spaces, then its arguments, where %1 stands for the
+        ' address. With no %1, the address goes after the arguments.
+        Dim command As System.Text.RegularExpressions.Match = _
+            System.Text.RegularExpressions.Regex.Match(browserPath, "^\s*(""[^""]*""|\S+)\s*(.*)$")
+        browserPath = command.Groups(1).Value.Trim(""""c)
+        Dim browserArgs As String = command.Groups(2).Value
+        Dim url As String = CType(Me.LinkLabel1.Tag, String)
         'ブラウザを起動するプロセスを作成する
-        System.Diagnostics.Process.Start(browserPath, CType(Me.LinkLabel1.Tag, String))
+        System.Diagnostics.Process.Start(browserPath, If(browserArgs.Contains("%1"), browserArgs.Replace("%1", url), (browserArgs & " " & url).Trim))
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _

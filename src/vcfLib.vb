@@ -71,9 +71,9 @@ Public Class vCard
                 If (itemTitle.IndexOf(";") >= 0) Then
                     itemTitle = itemTitle.Substring(0, itemTitle.IndexOf(";"))
                 End If
-                ' For X- titles only the text after the last hyphen is matched. "X-GNO" becomes
-                ' "GNO", and "X-PHONETIC-LAST-NAME" becomes "NAME", which no case below handles.
-                If itemTitle.PadRight(2).Substring(0, 2) = "X-" Then
+                ' For X- titles other than the phonetic names only the text after the last hyphen is
+                ' matched, so "X-GNO" becomes "GNO".
+                If itemTitle.PadRight(2).Substring(0, 2) = "X-" And itemTitle.ToUpper.IndexOf("X-PHONETIC-") = -1 Then
                     '今回からiMode仕様
                     isIMODE = True
                     itemTitle = itemTitle.Substring(itemTitle.LastIndexOf("-") + 1)
@@ -92,7 +92,7 @@ Public Class vCard
                     buffer = buffer.Substring(0, buffer.Length - 1)
                     Continue For
                 End If
-                buffer = DecodeQP(buffer)
+                buffer = DecodeQP(buffer, itemTitleOrg)
             End If
             ' A repeated property overwrites the earlier value, except TEL and EMAIL, which
             ' collect every occurrence in order.
@@ -116,6 +116,10 @@ Public Class vCard
                     SORT_STRING = buffer
                 Case "SOUND"
                     SOUND = buffer
+                Case "X-PHONETIC-LAST-NAME"
+                    X_PHONETIC_LAST_NAME = buffer
+                Case "X-PHONETIC-FIRST-NAME"
+                    X_PHONETIC_FIRST_NAME = buffer
                 Case "PHOTO"
                     PHOTO = buffer
                 Case "BDAY"
@@ -240,6 +244,7 @@ Public Class vCard
     End Property
 
     Function UIDFormatText() As String
+        If UID.StartsWith("LIST ITEM ") Then Return UID
         Return "LIST ITEM " & UID
     End Function
 
@@ -438,7 +443,8 @@ Public Class vCard
 
     ''' <summary>
     ''' Lines are written in a fixed order between BEGIN and END, skipping empty fields.
-    ''' charsetString only labels the CHARSET parameter.
+    ''' charsetString labels the CHARSET parameter, and a UTF-8 label makes quoted-printable
+    ''' values UTF-8 too.
     ''' </summary>
     Function FormatText(charsetString As String)
 
@@ -449,7 +455,7 @@ Public Class vCard
         End If
         If Not String.IsNullOrEmpty(UID) Then
             ' The UID is written with a "LIST ITEM " prefix. Parse stores the value as read,
-            ' prefix included.
+            ' prefix included, so a UID that has it already is written as it is.
             AddItem(listItem, "UID", UIDFormatText, charsetString)
         End If
         If Not String.IsNullOrEmpty(FN) Then
@@ -618,11 +624,11 @@ Public Class vCard
             End If
         Next
         ' Quoted-printable is used only for forced items (NOTE) or values containing CR LF, and
-        ' EncodeQP always produces Shift_JIS bytes. Every other value is written raw, with no
-        ' escaping.
+        ' EncodeQP escapes the bytes of the CHARSET in the title. Every other value is written raw,
+        ' with no escaping.
         If ForceQP Or value.IndexOf(vbCrLf) >= 0 Then
             'CR-LFを含む場合 、QPで記述する
-            Dim buffer As String = title & ";ENCODING=QUOTED-PRINTABLE:" & EncodeQP(value)
+            Dim buffer As String = title & ";ENCODING=QUOTED-PRINTABLE:" & EncodeQP(value, title)
             AddQP(sb, buffer)
         Else
             sb.Add(title & ":" & value)
@@ -630,33 +636,44 @@ Public Class vCard
     End Sub
 
     ''' <summary>
-    ''' Splits one encoded line into 75-character chunks, each ending in "=", so every physical line
-    ''' is at most 76 characters. For example a 160-character line gives 75+"=", 75+"=", then the
-    ''' last 10 characters. The title is counted in the first chunk.
+    ''' Splits one encoded line into chunks of up to 75 characters, each ending in "=", so every
+    ''' physical line is at most 76 characters. A chunk ends before an "=XX" escape that would
+    ''' straddle the break. For example a 160-character line with no escapes gives 75+"=", 75+"=",
+    ''' then the last 10 characters. The title is counted in the first chunk.
     ''' </summary>
     Private Sub AddQP(ByRef sb As List(Of String), value As String, Optional returnByte As Integer = 76)
         returnByte -= 1
-        For i As Integer = 0 To CInt(value.Length - 1) \ returnByte
-            If i = CInt(value.Length - 1) \ returnByte Then
-                sb.Add(value.Substring(returnByte * i))
-            Else
-                sb.Add(value.Substring(returnByte * i, returnByte) & "=")
-            End If
-        Next
+        Do While value.Length > returnByte
+            Dim cut As Integer = value.LastIndexOf("="c, returnByte - 1, 2)
+            If cut = -1 Then cut = returnByte
+            sb.Add(value.Substring(0, cut) & "=")
+            value = value.Substring(cut)
+        Loop
+        sb.Add(value)
     End Sub
 
-    Private Function DecodeQP(ByVal value As String) As String
+    Private Function DecodeQP(ByVal value As String, ByVal title As String) As String
         'Quoted-Printableを文字に戻す
-        Dim enc As System.Text.Encoding = _
-                    System.Text.Encoding.GetEncoding("Shift_JIS")
+        Dim enc As System.Text.Encoding = GetQPEncoding(title)
+        If enc.CodePage = 65001 Then
+            ' A UTF-8 character is two to four escaped bytes, so every byte is gathered and the
+            ' value is decoded at once.
+            Dim pieces() As String = Split(value, "=")
+            Dim bytes As New List(Of Byte)(enc.GetBytes(pieces(0)))
+            For i As Integer = 1 To pieces.Length - 1
+                bytes.Add(Convert.ToByte(pieces(i).Substring(0, 2), 16))
+                bytes.AddRange(enc.GetBytes(pieces(i).Substring(2)))
+            Next
+            Return enc.GetString(bytes.ToArray)
+        End If
         Dim isFirst As Boolean = True
         Dim retValue As String = ""
         Dim buf As String = ""
 
         ' Each piece after the first "=" starts with two hex digits. Escaped bytes gather in buf:
-        ' a byte in A1-DF is a single-byte character and is emitted at once, and any other byte
-        ' waits as a lead byte for the next escape. For example "=82=A0" splits into "", "82",
-        ' "A0", so buf becomes "82A0" and decodes as one two-byte character.
+        ' a byte below 80 or in A1-DF is a single-byte character and is emitted at once, and any
+        ' other byte waits as a lead byte for the next escape. For example "=82=A0" splits into
+        ' "", "82", "A0", so buf becomes "82A0" and decodes as one two-byte character.
         For Each lnTmp As String In Split(value, "=")
 
             Dim ln As String = lnTmp
@@ -686,7 +703,7 @@ Public Class vCard
                     ln = ln.Substring(2)
                 End If
                 If buf.Length = 2 Then
-                    If IsHalfKana(Convert.ToInt32(buf, 16)) Then
+                    If IsHalfKana(Convert.ToInt32(buf, 16)) Or Convert.ToInt32(buf, 16) < &H80 Then
                         retValue &= enc.GetChars(New Byte() {Convert.ToInt32(buf, 16)})
                         buf = ""
                     End If
@@ -702,15 +719,14 @@ Public Class vCard
         Return retValue
     End Function
 
-    Private Function EncodeQP(ByVal value As String) As String
+    Private Function EncodeQP(ByVal value As String, ByVal title As String) As String
         'Quoted-Printableに変換
-        Dim enc As System.Text.Encoding = _
-                    System.Text.Encoding.GetEncoding("Shift_JIS")
+        Dim enc As System.Text.Encoding = GetQPEncoding(title)
         Dim retValue As String = ""
         Dim buf As String = ""
-        ' Every character is converted to Shift_JIS. Both bytes of a two-byte character are always
-        ' escaped, and a single byte is escaped only when IsEncodingTarget says so. A space stays
-        ' literal, while "=" becomes "=3D" and CR LF becomes "=0D=0A".
+        ' Every character is converted to Shift_JIS, or UTF-8 when the title names it. Every byte
+        ' of a multi-byte character is escaped, and a single byte only when IsEncodingTarget says
+        ' so. A space stays literal, while "=" becomes "=3D" and CR LF becomes "=0D=0A".
         For i As Integer = 0 To value.Length - 1
             buf = value.Substring(i, 1)
             Dim bytStr As Byte() = enc.GetBytes(buf)
@@ -720,14 +736,26 @@ Public Class vCard
                     buf = "=" & bytStr(0).ToString("X").PadLeft(2, "0")
                 End If
             Else
-                buf = "=" & bytStr(0).ToString("X").PadLeft(2, "0")
-                buf = buf & "=" & bytStr(1).ToString("X").PadLeft(2, "0")
-
+                buf = ""
+                For Each byt As Byte In bytStr
+                    buf &= "=" & byt.ToString("X").PadLeft(2, "0")
+                Next
             End If
             retValue &= buf
         Next
 
         Return retValue
+    End Function
+
+    ''' <summary>
+    ''' The encoding of a quoted-printable value: UTF-8 when its title holds CHARSET=UTF8 or
+    ''' CHARSET=UTF-8, else Shift_JIS.
+    ''' </summary>
+    Private Function GetQPEncoding(ByVal title As String) As System.Text.Encoding
+        If title.ToUpper.Replace("-", "").IndexOf("CHARSET=UTF8") >= 0 Then
+            Return New System.Text.UTF8Encoding(False)
+        End If
+        Return System.Text.Encoding.GetEncoding("Shift_JIS")
     End Function
 
     Private Function IsEncodingTarget(ByVal code As Integer) As Boolean
@@ -905,6 +933,7 @@ Public Class vCards
             wr.Write(FormatText(encoding.WebName))
             wr.Flush()
         End Using
+        Return True
 
     End Function
 
@@ -916,6 +945,7 @@ Public Class vCards
             wr.Write(FormatText("UTF8"))
             wr.Flush()
         End Using
+        Return True
     End Function
 
 #End Region

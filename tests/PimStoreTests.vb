@@ -25,6 +25,15 @@ Public Class PimStoreTests
         Dim hanako = items(1)
         Assert.Equal({"佐藤 花子", "佐藤", "花子", "ｻﾄｳ", "ﾊﾅｺ"}, {hanako.FileAs, hanako.LastName, hanako.FirstName, hanako.YomiLastName, hanako.YomiFirstName})
         Assert.Equal({"08055556666", "hanako@example.com", "hanako2@example.com"}, {hanako.MobileTelephoneNumber, hanako.Email1Address, hanako.Email2Address})
+
+        conv.VcfToPim(WriteFile(Crlf("BEGIN:VCARD
+FN;CHARSET=SHIFT_JIS:鈴木 一郎
+X-PHONETIC-LAST-NAME;CHARSET=SHIFT_JIS:ｽｽﾞｷ
+X-PHONETIC-FIRST-NAME;CHARSET=SHIFT_JIS:ｲﾁﾛｳ
+END:VCARD
+")), False)
+        Dim ichiro = New OutlookSession().Contacts.Items(2)
+        Assert.Equal({"ｽｽﾞｷ", "ｲﾁﾛｳ"}, {ichiro.YomiLastName, ichiro.YomiFirstName})
     End Sub
 
     <Fact>

@@ -10,7 +10,7 @@ Public Class VcfLibTests
         Dim vCs = Parse("BEGIN:VCARD
 FN:A
 NOTE;CHARSET=SHIFT_JIS;ENCODING=QUOTED-PRINTABLE:=82=A0=82=A2=
-=82=A4=B1=0D=0Aabc
+=82=A4=B1=0D=0Aa=3Dbc
 END:VCARD
 BEGIN:VCARD
 TEL:0311112222
@@ -20,7 +20,7 @@ N:;;;;
 END:VCARD
 ")
         Assert.Equal(1, vCs.Items.Count)
-        Assert.Equal("あいうｱ" & vbCrLf & "abc", vCs.Items(0).NOTE)
+        Assert.Equal("あいうｱ" & vbCrLf & "a=bc", vCs.Items(0).NOTE)
 
         vCs = Parse(TwoCards)
         Assert.Equal(2, vCs.Items.Count)
@@ -47,7 +47,7 @@ END:VCARD
         Dim noteStart = Array.FindIndex(lines, Function(l) l.StartsWith("NOTE;CHARSET=SHIFT_JIS;ENCODING=QUOTED-PRINTABLE:=82=A0"))
         Assert.True(noteStart >= 0)
         Assert.All(lines, Sub(l) Assert.True(l.Length <= 76))
-        Assert.Equal(76, lines(noteStart).Length)
+        Assert.All(lines, Sub(l) Assert.DoesNotMatch("=.?=$", l)) ' no escape split by a soft break
         Assert.EndsWith("=", lines(noteStart + 2))
         Assert.StartsWith("ORG", lines(noteStart + 4))
 
@@ -56,6 +56,7 @@ END:VCARD
         Assert.Equal(card.NOTE, again.NOTE)
         Assert.Equal(card.TITLE, again.TITLE)
         Assert.Contains("N;CHARSET=UTF8:山田;太郎;;;", utf8Text)
+        Assert.Contains("NOTE;CHARSET=UTF8;ENCODING=QUOTED-PRINTABLE:=E3=81=82", utf8Text)
     End Sub
 
     <Fact>
