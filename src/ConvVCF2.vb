@@ -141,22 +141,22 @@ Public Class ConvVCF2
                 End If
 
                 '携帯番号(1件目)
-                For Each xx In item.TEL
+                For Each telEntry In item.TEL
                     Dim tel As String
-                    tel = item.RetValue(xx)
+                    tel = item.RetValue(telEntry)
                     If String.IsNullOrEmpty(tel) = False Then
-                        Dim i As Boolean = False
+                        Dim isSet As Boolean = False
                         ' The padding keeps Substring(0, 3) from throwing on numbers shorter
                         ' than three characters, for example "07" gives "07".
-                        Dim chg As String = Convert.ToString(tel + "   ").Substring(0, 3).Trim
+                        Dim prefix As String = (tel + "   ").Substring(0, 3).Trim
 
-                        If chg = "070" Then
+                        If prefix = "070" Then
                             If String.IsNullOrEmpty(con.RadioTelephoneNumber) = True Then
                                 con.RadioTelephoneNumber = tel
-                                i = True
+                                isSet = True
                             End If
                         End If
-                        If i = True Then
+                        If isSet = True Then
                             Exit For
                         End If
                     End If
@@ -166,38 +166,38 @@ Public Class ConvVCF2
                 ' Second pass: 080 and 090 numbers go to Mobile then Radio, and all other
                 ' numbers go to Home then Home2. 070 numbers are skipped here, so at most one
                 ' 070 number is stored.
-                For Each xx In item.TEL
+                For Each telEntry In item.TEL
                     Dim tel As String
-                    tel = item.RetValue(xx)
+                    tel = item.RetValue(telEntry)
                     If String.IsNullOrEmpty(tel) = False Then
-                        Dim i As Boolean = False
-                        Dim chg As String = Convert.ToString(tel + "   ").Substring(0, 3).Trim
+                        Dim isSet As Boolean = False
+                        Dim prefix As String = (tel + "   ").Substring(0, 3).Trim
 
-                        If chg = "070" Then
+                        If prefix = "070" Then
                             '携帯は除外
                             Continue For
-                        ElseIf chg = "080" OrElse chg = "090" Then
+                        ElseIf prefix = "080" OrElse prefix = "090" Then
                             'iphone,androidなどは第1番号に
                             If String.IsNullOrEmpty(con.MobileTelephoneNumber) = True Then
                                 con.MobileTelephoneNumber = tel
-                                i = True
+                                isSet = True
                             ElseIf String.IsNullOrEmpty(con.RadioTelephoneNumber) = True Then
                                 con.RadioTelephoneNumber = tel
-                                i = True
+                                isSet = True
                             End If
                         Else
                             '自宅電話
                             If String.IsNullOrEmpty(con.HomeTelephoneNumber) = True Then
                                 con.HomeTelephoneNumber = tel
-                                i = True
+                                isSet = True
                             ElseIf String.IsNullOrEmpty(con.Home2TelephoneNumber) = True Then
                                 con.Home2TelephoneNumber = tel
-                                i = True
+                                isSet = True
                             End If
                         End If
                         ' When the preferred slots are full, the number takes the first free
                         ' slot of the four. If all four are full, the number is dropped.
-                        If i = False Then
+                        If isSet = False Then
                             If String.IsNullOrEmpty(con.MobileTelephoneNumber) = True Then
                                 '無条件
                                 con.MobileTelephoneNumber = tel
@@ -231,9 +231,9 @@ Public Class ConvVCF2
 
                 ' Addresses fill Email1 to Email3 and then IM1 to IM3. Any address after the
                 ' sixth is dropped.
-                For Each xx In item.EMAIL
+                For Each mailEntry In item.EMAIL
                     Dim eMail As String
-                    eMail = item.RetValue(xx)
+                    eMail = item.RetValue(mailEntry)
                     If String.IsNullOrEmpty(eMail) = False Then
                         If String.IsNullOrEmpty(con.Email1Address) = True Then
                             con.Email1Address = eMail
