@@ -51,8 +51,8 @@ Public Class frmMain
             Try
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
                 Dim bIsNameMerge As Boolean = Me.CheckBox1.Checked
-                Dim frm As New ConvVCF2(Me)
-                frm.VcfToPim(sVcfPath, bIsNameMerge)
+                Dim converter As New ConvVCF2(Me)
+                converter.VcfToPim(sVcfPath, bIsNameMerge)
                 MessageBox.Show("連絡先を追加しました。", Me.Text)
             Catch ex As Exception
                 MessageBox.Show(ex.Message, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
@@ -83,9 +83,9 @@ Public Class frmMain
             End If
             Try
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-                Dim frm As New ConvVCF2(Me)
+                Dim converter As New ConvVCF2(Me)
                 Dim vCs As New vCards
-                frm.PimToVcf(vCs)
+                converter.PimToVcf(vCs)
                 If CheckBox2.Checked Then
                     ' UTF8Encoding(False) writes no byte-order mark. CheckBox2 is hidden, so the
                     ' user cannot change it and this branch runs only if Checked is set in code.
@@ -107,7 +107,7 @@ Public Class frmMain
     End Sub
 
     Private Function GetInputVcfPath() As String
-        Dim sVcfpath As String = ""
+        Dim sVcfPath As String = ""
         With Me.OpenFileDialog1
             .Filter = "VCFファイル (*.VCF)|*.VCF"
             ' Clears the "OpenFileDialog1" name set in the designer, so it is not offered as a
@@ -125,7 +125,7 @@ Public Class frmMain
     End Function
 
     Private Function GetOutputVcfPath() As String
-        Dim sVcfpath As String = ""
+        Dim sVcfPath As String = ""
         With Me.SaveFileDialog1
             .Filter = "VCFファイル (*.VCF)|*.VCF"
             ' Suggests the current date as eight digits plus ".VCF".
@@ -155,8 +155,8 @@ Public Class frmMain
             End If
             'クリア
             Try
-                Dim frm As New ConvVCF2(Me)
-                frm.ClearPim()
+                Dim converter As New ConvVCF2(Me)
+                converter.ClearPim()
                 MessageBox.Show("連絡先をクリアしました。")
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
@@ -203,9 +203,9 @@ Public Class frmMain
                         System.IO.Path.GetDirectoryName(sVcfPath), _
                         DateTime.Now.ToString("yyyyMMdd_HHmmss") & ".vcf")
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-            Dim frm As New ConvVCF2(Me)
+            Dim converter As New ConvVCF2(Me)
             Dim vCs As New vCards
-            frm.KtaiToiPhone(sVcfPath, vCs)
+            converter.KtaiToiPhone(sVcfPath, vCs)
             vCs.OutputTextforiPhone(sVcfNewPath)
             MessageBox.Show("変換しました。", Me.Text)
 
