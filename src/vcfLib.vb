@@ -188,7 +188,7 @@ Public Class vCard
         If String.IsNullOrEmpty(value) Then
             Return ""
         End If
-        Return (value)
+        Return value
     End Function
 
     ''' <summary>
@@ -591,15 +591,15 @@ Public Class vCard
         Return Join(listItem.ToArray, vbCrLf)
     End Function
 
-    Private Sub AddItem(ByRef sb As List(Of String), ByVal title As String, ByVal value As String, charsetString As String)
-        AddItem(sb, title, value, False, charsetString)
+    Private Sub AddItem(ByRef lines As List(Of String), ByVal title As String, ByVal value As String, charsetString As String)
+        AddItem(lines, title, value, False, charsetString)
     End Sub
 
-    Private Sub AddItem(ByRef sb As List(Of String), ByVal title As String, ByVal value As String, ForceQP As Boolean)
-        AddItem(sb, title, value, ForceQP, "SHIFT_JIS")
+    Private Sub AddItem(ByRef lines As List(Of String), ByVal title As String, ByVal value As String, ForceQP As Boolean)
+        AddItem(lines, title, value, ForceQP, "SHIFT_JIS")
     End Sub
 
-    Private Sub AddItem(ByRef sb As List(Of String), ByVal title As String, ByVal value As String, ForceQP As Boolean, charsetString As String)
+    Private Sub AddItem(ByRef lines As List(Of String), ByVal title As String, ByVal value As String, ForceQP As Boolean, charsetString As String)
         Dim enc As System.Text.Encoding = _
                     System.Text.Encoding.GetEncoding("Shift_JIS")
         Dim isShiftJis As Boolean = False
@@ -629,9 +629,9 @@ Public Class vCard
         If ForceQP Or value.IndexOf(vbCrLf) >= 0 Then
             'CR-LFを含む場合 、QPで記述する
             Dim buffer As String = title & ";ENCODING=QUOTED-PRINTABLE:" & EncodeQP(value, title)
-            AddQP(sb, buffer)
+            AddQP(lines, buffer)
         Else
-            sb.Add(title & ":" & value)
+            lines.Add(title & ":" & value)
         End If
     End Sub
 
@@ -641,21 +641,21 @@ Public Class vCard
     ''' straddle the break. For example a 160-character line with no escapes gives 75+"=", 75+"=",
     ''' then the last 10 characters. The title is counted in the first chunk.
     ''' </summary>
-    Private Sub AddQP(ByRef sb As List(Of String), value As String, Optional returnByte As Integer = 76)
+    Private Sub AddQP(ByRef lines As List(Of String), value As String, Optional returnByte As Integer = 76)
         returnByte -= 1
         Do While value.Length > returnByte
             Dim cut As Integer = value.LastIndexOf("="c, returnByte - 1, 2)
             If cut = -1 Then cut = returnByte
-            sb.Add(value.Substring(0, cut) & "=")
+            lines.Add(value.Substring(0, cut) & "=")
             value = value.Substring(cut)
         Loop
-        sb.Add(value)
+        lines.Add(value)
     End Sub
 
     Private Function DecodeQP(ByVal value As String, ByVal title As String) As String
         'Quoted-Printableを文字に戻す
         Dim enc As System.Text.Encoding = GetQPEncoding(title)
-        If enc.CodePage = 65001 Then
+        If enc.CodePage = System.Text.Encoding.UTF8.CodePage Then
             ' A UTF-8 character is two to four escaped bytes, so every byte is gathered and the
             ' value is decoded at once.
             Dim pieces() As String = Split(value, "=")
@@ -868,14 +868,14 @@ Public Class vCards
                     If Block.Trim = "" Then
                         Continue For
                     End If
-                    Dim venObj As New vCard
-                    venObj.Parse(Block + endString)
+                    Dim card As New vCard
+                    card.Parse(Block + endString)
                     ' A card is dropped when its FN, with semicolons as spaces and trimmed, is
                     ' empty. An exception in one block skips only that block, and cards add to
                     ' Items across calls.
-                    If venObj.RetValue(venObj.FN) = "" Then Continue For
+                    If card.RetValue(card.FN) = "" Then Continue For
                     'パースしたデータ無名なら取り込まない
-                    Items.Add(venObj)
+                    Items.Add(card)
                     'プロパティに１人のデータを加える
                 End If
             Catch ex As Exception
